@@ -1,0 +1,6 @@
+Public Class FormTray
+    <STAThread>
+    Shared Sub Main()
+        Application.Run(My.Forms.FormTray)
+    End Sub
+End Class
