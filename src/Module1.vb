@@ -17,7 +17,7 @@ Public Class mdlGenel
         Return New SqlClient.SqlConnection("Server=" & ErpAyar.Sunucu & ";Database=" & IIf(Master = False, ErpAyar.Veritabani, "master") & ";User Id=" & ErpAyar.Kullanici & ";Password=" & ErpAyar.Parola & ";Connect Timeout=600;")
     End Function
     Public Shared Function Sorgu(ByVal sqlCumle As String, ByVal connection As SqlClient.SqlConnection) As Integer
-        Dim _returnedValue As Integer = 0
+        Dim _returnedValue As Integer = -1
         ' Using disposes the passed connection, so each call needs a fresh one, such as
         ' conn(False).
         Using connection
@@ -45,7 +45,7 @@ Public Class mdlGenel
         Return _returnedValue
     End Function
     Public Shared Function Sorgu_Ozel(ByVal sqlCumle As String, ByVal connection As SqlClient.SqlConnection) As Integer
-        Dim _returnedValue As Integer = 0
+        Dim _returnedValue As Integer = -1
         Using connection
             Try
                 connection.Open()
@@ -80,6 +80,7 @@ Public Class mdlGenel
                 Connection.Close()
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Throw
             End Try
         End Using
         Return _ds
@@ -93,9 +94,11 @@ Public Class mdlGenel
             da.Fill(dt)
         Catch ex As Exception
             FormTray.lblDurum.Text = "Sunucu Bağlantı Hatası! (" & ex.Message & ") " & sqlCumle
+            Throw
+        Finally
+            da.Dispose()
+            connection.Close()
         End Try
-        da.Dispose()
-        connection.Close()
         Return dt
     End Function
 

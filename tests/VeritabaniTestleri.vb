@@ -23,7 +23,7 @@ Public Class VeritabaniTestleri
     Sub Sorgu_EtkilenenSatirlarVeHata()
         mdlGenel.Sorgu("create table Fis (No integer, Tarih text)", mdlGenel.conn(False))
         Assert.Equal(2, mdlGenel.Sorgu("insert into Fis values (1, '31.12.2026'), (2, '01.01.2027')", mdlGenel.conn(False)))
-        Assert.Equal(0, mdlGenel.Sorgu("insert into Yok values (1)", mdlGenel.conn(False)))
+        Assert.Equal(-1, mdlGenel.Sorgu("insert into Yok values (1)", mdlGenel.conn(False)))
         Assert.StartsWith("Sunucu Bağlantı Hatası! (", Durum())
         Assert.Contains("no such table: Yok", Durum())
         Assert.EndsWith(") insert into Yok values (1)", Durum())
@@ -34,6 +34,7 @@ Public Class VeritabaniTestleri
         mdlGenel.Sorgu_Ozel("create table Stok (Kod text, Miktar real); insert into Stok values ('A', 1), ('B', 2)", mdlGenel.conn(False))
         Assert.Equal(1, mdlGenel.Sorgu_Ozel("update Stok set Miktar = 5 where Kod = 'A'", mdlGenel.conn(False)))
         Assert.Equal(2, mdlGenel.Sorgu_Ozel("delete from Stok", mdlGenel.conn(False)))
+        Assert.Equal(-1, mdlGenel.Sorgu_Ozel("delete from Yok", mdlGenel.conn(False)))
     End Sub
 
     <Fact>
@@ -53,8 +54,7 @@ Public Class VeritabaniTestleri
         Assert.Equal({"Kod", "Bakiye"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(2, dt.Rows.Count)
         Assert.Equal(10.5, dt.Rows(0)("Bakiye"))
-        Dim bos = mdlGenel.GDTable("select * from Yok", mdlGenel.conn(False))
-        Assert.Equal(0, bos.Rows.Count + bos.Columns.Count)
+        Assert.Throws(Of SqlClient.SqlException)(Function() mdlGenel.GDTable("select * from Yok", mdlGenel.conn(False)))
         Assert.StartsWith("Sunucu Bağlantı Hatası! (", Durum())
         Assert.EndsWith(") select * from Yok", Durum())
     End Sub
