@@ -1,4 +1,4 @@
-' Jobs 2 to 8 against the SQL Server stand-in in stubs/SqlSunucu, started here on a free port.
+' The database functions of mdlGenel against the SQL Server stand-in in stubs/SqlSunucu, started here on a free port.
 Public Class VeritabaniTestleri
     Private Shared ReadOnly Sunucu As New SqlSunucu.SqlSunucu(0, Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName)
 
